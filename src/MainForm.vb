@@ -87,13 +87,13 @@ Public Class MainForm
                 Dim item As New ListViewItem() With {.Text = i.ToString()}
                 With item.SubItems
                     ' DONE wins over NEW if a record reports both.
-                    .Add(If(rec.IsDone, "DONE", If(rec.IsNew, "NEW", "UNKNOWN")))
+                    .Add(If(rec.IsDone, "DONE", If(rec.IsWork, "NEW", "UNKNOWN")))
                     ' F2 gives two decimals, e.g. 12.5 shows as "12.50%".
                     .Add(rec.PercentComplete.ToString("F2") & "%")
-                    .Add(rec.StartAddress)
+                    .Add(rec.KeyString)
                     .Add(rec.CurrentPosition)
                     ' Shown as done over total, e.g. "3/16".
-                    .Add(rec.StatsUnitsDone & "/" & rec.StatsUnitsInPacket)
+                    .Add(rec.StatsUnitsDone & "/" & rec.StatsUnits)
                     .Add(rec.RandomSubspaceId.ToString())
                     .Add(rec.CompletionValue)
                     .Add(rec.CoreId.ToString())
@@ -104,7 +104,7 @@ Public Class MainForm
                 ' Color code based on status
                 If rec.IsDone Then
                     item.BackColor = Color.LightGreen
-                ElseIf rec.IsNew Then
+                ElseIf rec.IsWork Then
                     If rec.PercentComplete = 0 Then
                         item.BackColor = Color.LightYellow
                     Else
@@ -162,14 +162,14 @@ Public Class MainForm
         info.AppendLine()
 
         info.AppendLine("Status:")
-        info.AppendLine("  TypeCode: " & rec.TypeCode)
+        info.AppendLine("  TypeCode: " & rec.PacketType)
         info.AppendLine("  IsDone: " & rec.IsDone)
-        info.AppendLine("  IsNew: " & rec.IsNew)
+        info.AppendLine("  IsNew: " & rec.IsWork)
         info.AppendLine("  ChecksumValid: " & rec.ChecksumValid)
         info.AppendLine()
 
         info.AppendLine("Address:")
-        info.AppendLine("  StartAddress: " & rec.StartAddress)
+        info.AppendLine("  StartAddress: " & rec.KeyString)
         info.AppendLine("  CurrentPosition: " & rec.CurrentPosition)
         info.AppendLine()
 
@@ -181,7 +181,7 @@ Public Class MainForm
 
         info.AppendLine("Stats:")
         info.AppendLine("  StatsUnitsDone: " & rec.StatsUnitsDone)
-        info.AppendLine("  StatsUnitsInPacket: " & rec.StatsUnitsInPacket)
+        info.AppendLine("  StatsUnitsInPacket: " & rec.StatsUnits)
         info.AppendLine()
 
         info.AppendLine("Server Data:")

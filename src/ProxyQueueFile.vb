@@ -208,7 +208,7 @@ Public Class ProxyQueueFile
         Return System.IO.Path.Combine(Application.StartupPath, path)
     End Function
 
-    Private Shared Function ReadFully(stream As Stream, buffer() As Byte, count As Integer) As Integer
+    Friend Shared Function ReadFully(stream As Stream, buffer() As Byte, count As Integer) As Integer
         Dim total As Integer = 0
         While total < count
             ' Stream.Read can return fewer bytes than asked. This returns short only at end of
@@ -293,11 +293,12 @@ Public Class ProxyQueueRecord
     End Property
 
     ''' <summary>
-    ''' slot must hold at least elementSize + 8 bytes.
+    ''' slot must hold at least elementSize + 8 bytes. A given r is filled in place of a new
+    ''' record, so a subclass such as DnetcBufferRecord parses the same way.
     ''' </summary>
-    Friend Shared Function Parse(slot() As Byte, elementSize As Integer) As ProxyQueueRecord
+    Friend Shared Function Parse(slot() As Byte, elementSize As Integer, Optional r As ProxyQueueRecord = Nothing) As ProxyQueueRecord
         Dim ccount As Integer = elementSize \ 4
-        Dim r As New ProxyQueueRecord()
+        If r Is Nothing Then r = New ProxyQueueRecord()
         Dim words(ccount - 1) As UInt32
         For j = 0 To ccount - 1
             words(j) = ProxyQueueFile.ReadBE32(slot, j * 4)
@@ -311,7 +312,7 @@ Public Class ProxyQueueRecord
     End Function
 
     ' Word by word accessor; returns 0 beyond the end of the record.
-    Private Function W(index As Integer) As UInt32
+    Protected Function W(index As Integer) As UInt32
         ' Returning 0 lets the fixed field offsets read records shorter than 40 words. A negative
         ' index still throws.
         If Words Is Nothing OrElse index >= Words.Length Then
