@@ -46,16 +46,9 @@ Public Class DnetcBufferFile
             file.IsLocked = ProxyQueueFile.ReadBE32(header, 4) <> 0
 
             ' A file of just the header has no records; a partial tail throws.
-            Dim recSize As Integer = ProxyQueueFile.Rc572ElementSize + 8
-            Dim rec(recSize - 1) As Byte
-            Do
-                Dim bytesRead As Integer = ProxyQueueFile.ReadFully(fs, rec, recSize)
-                If bytesRead = 0 Then Exit Do
-                If bytesRead < recSize Then
-                    Throw New InvalidDataException($"Truncated record #{file.Records.Count} (got {bytesRead} of {recSize} bytes).")
-                End If
+            For Each rec In ProxyQueueFile.ReadRecords(fs, ProxyQueueFile.Rc572ElementSize + 8)
                 file.Records.Add(ProxyQueueRecord.Parse(rec, ProxyQueueFile.Rc572ElementSize, New DnetcBufferRecord()))
-            Loop
+            Next
         End Using
         Return file
     End Function

@@ -107,23 +107,11 @@ Public Class ProxyQueueFile
         file.ElementSize = CInt(elementSize)
 
         ' Data records, each followed by its checksum and scrambler seed.
-        Dim recSize As Integer = file.ElementSize + 8
-        ' One buffer is reused for every record. This works because Parse copies the words into a
-        ' new array.
-        Dim rec(recSize - 1) As Byte
-        Dim idx As Integer = 0
-        Do
-            Dim bytesRead As Integer = ReadFully(stream, rec, recSize)
-            ' A clean end only happens at a record boundary. Any partial tail throws instead.
-            If bytesRead = 0 Then Exit Do
-            If bytesRead < recSize Then
-                Throw New InvalidDataException($"Truncated record #{idx} (got {bytesRead} of {recSize} bytes).")
-            End If
+        For Each rec In ReadRecords(stream, file.ElementSize + 8)
             ' A checksum mismatch does not throw. It only shows up in ChecksumValid and
             ' AllChecksumsValid.
             file.Records.Add(ProxyQueueRecord.Parse(rec, file.ElementSize))
-            idx += 1
-        Loop
+        Next
 
         Return file
     End Function
@@ -206,6 +194,27 @@ Public Class ProxyQueueFile
         End If
         ' Relative paths are resolved against the program's folder, not the current directory.
         Return System.IO.Path.Combine(Application.StartupPath, path)
+    End Function
+
+    ''' <summary>
+    ''' Yields each record of recSize bytes (element words, checksum and seed) up to the end of
+    ''' the stream.
+    ''' </summary>
+    Friend Shared Iterator Function ReadRecords(stream As Stream, recSize As Integer) As IEnumerable(Of Byte())
+        ' One buffer is reused for every record. This works because Parse copies the words into a
+        ' new array.
+        Dim rec(recSize - 1) As Byte
+        Dim idx As Integer = 0
+        Do
+            Dim bytesRead As Integer = ReadFully(stream, rec, recSize)
+            ' A clean end only happens at a record boundary. Any partial tail throws instead.
+            If bytesRead = 0 Then Exit Do
+            If bytesRead < recSize Then
+                Throw New InvalidDataException($"Truncated record #{idx} (got {bytesRead} of {recSize} bytes).")
+            End If
+            Yield rec
+            idx += 1
+        Loop
     End Function
 
     Friend Shared Function ReadFully(stream As Stream, buffer() As Byte, count As Integer) As Integer
