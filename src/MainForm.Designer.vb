@@ -9,11 +9,11 @@ Partial Class MainForm
     Friend WithEvents ViewMenu As ToolStripMenuItem
     Friend WithEvents RefreshItem As ToolStripMenuItem
     Friend WithEvents StatusStrip1 As StatusStrip
-    Friend WithEvents Tsslbl1 As ToolStripStatusLabel
-    Friend WithEvents Tsslbl2 As ToolStripStatusLabel
-    Friend WithEvents Tsslbl3 As ToolStripStatusLabel
-    Friend WithEvents Tsslbl4 As ToolStripStatusLabel
-    Friend WithEvents Tsslbl5 As ToolStripStatusLabel
+    Friend WithEvents StatusLabel As ToolStripStatusLabel
+    Friend WithEvents MagicLabel As ToolStripStatusLabel
+    Friend WithEvents RecordCountLabel As ToolStripStatusLabel
+    Friend WithEvents LockedLabel As ToolStripStatusLabel
+    Friend WithEvents StatsUnitsLabel As ToolStripStatusLabel
 
     Private Sub InitializeComponent()
         LstRecords = New ListView()
@@ -24,11 +24,11 @@ Partial Class MainForm
         ViewMenu = New ToolStripMenuItem()
         RefreshItem = New ToolStripMenuItem()
         StatusStrip1 = New StatusStrip()
-        Tsslbl1 = New ToolStripStatusLabel()
-        Tsslbl2 = New ToolStripStatusLabel()
-        Tsslbl3 = New ToolStripStatusLabel()
-        Tsslbl4 = New ToolStripStatusLabel()
-        Tsslbl5 = New ToolStripStatusLabel()
+        StatusLabel = New ToolStripStatusLabel()
+        MagicLabel = New ToolStripStatusLabel()
+        RecordCountLabel = New ToolStripStatusLabel()
+        LockedLabel = New ToolStripStatusLabel()
+        StatsUnitsLabel = New ToolStripStatusLabel()
         MenuStrip.SuspendLayout()
         StatusStrip1.SuspendLayout()
         SuspendLayout()
@@ -92,41 +92,41 @@ Partial Class MainForm
         ' StatusStrip1
         ' 
         StatusStrip1.ImageScalingSize = New Size(20, 20)
-        StatusStrip1.Items.AddRange(New ToolStripItem() {Tsslbl1, Tsslbl2, Tsslbl3, Tsslbl4, Tsslbl5})
+        StatusStrip1.Items.AddRange(New ToolStripItem() {StatusLabel, MagicLabel, RecordCountLabel, LockedLabel, StatsUnitsLabel})
         StatusStrip1.Location = New Point(0, 527)
         StatusStrip1.Name = "StatusStrip1"
         StatusStrip1.Size = New Size(982, 26)
         StatusStrip1.TabIndex = 4
         StatusStrip1.Text = "StatusStrip1"
         ' 
-        ' Tsslbl1
+        ' StatusLabel
         ' 
-        Tsslbl1.Name = "Tsslbl1"
-        Tsslbl1.Size = New Size(0, 20)
+        StatusLabel.Name = "StatusLabel"
+        StatusLabel.Size = New Size(0, 20)
         ' 
-        ' Tsslbl2
+        ' MagicLabel
         ' 
-        Tsslbl2.Name = "Tsslbl2"
-        Tsslbl2.Size = New Size(153, 20)
-        Tsslbl2.Text = "ToolStripStatusLabel2"
+        MagicLabel.Name = "MagicLabel"
+        MagicLabel.Size = New Size(153, 20)
+        MagicLabel.Text = "ToolStripStatusLabel2"
         ' 
-        ' Tsslbl3
+        ' RecordCountLabel
         ' 
-        Tsslbl3.Name = "Tsslbl3"
-        Tsslbl3.Size = New Size(153, 20)
-        Tsslbl3.Text = "ToolStripStatusLabel3"
+        RecordCountLabel.Name = "RecordCountLabel"
+        RecordCountLabel.Size = New Size(153, 20)
+        RecordCountLabel.Text = "ToolStripStatusLabel3"
         ' 
-        ' Tsslbl4
+        ' LockedLabel
         ' 
-        Tsslbl4.Name = "Tsslbl4"
-        Tsslbl4.Size = New Size(153, 20)
-        Tsslbl4.Text = "ToolStripStatusLabel1"
+        LockedLabel.Name = "LockedLabel"
+        LockedLabel.Size = New Size(153, 20)
+        LockedLabel.Text = "ToolStripStatusLabel1"
         ' 
-        ' Tsslbl5
+        ' StatsUnitsLabel
         ' 
-        Tsslbl5.Name = "Tsslbl5"
-        Tsslbl5.Size = New Size(153, 20)
-        Tsslbl5.Text = "ToolStripStatusLabel4"
+        StatsUnitsLabel.Name = "StatsUnitsLabel"
+        StatsUnitsLabel.Size = New Size(153, 20)
+        StatsUnitsLabel.Text = "ToolStripStatusLabel4"
         ' 
         ' MainForm
         ' 

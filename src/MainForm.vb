@@ -38,11 +38,11 @@ Public Class MainForm
     ''' Clears the four info labels so details from an earlier file never sit beside a new message.
     ''' </summary>
     Private Sub UpdateStatus(ByVal message As String)
-        Tsslbl1.Text = message
-        Tsslbl2.Text = ""
-        Tsslbl3.Text = ""
-        Tsslbl4.Text = ""
-        Tsslbl5.Text = ""
+        StatusLabel.Text = message
+        MagicLabel.Text = ""
+        RecordCountLabel.Text = ""
+        LockedLabel.Text = ""
+        StatsUnitsLabel.Text = ""
         ' Lets the status strip repaint before a load that blocks the UI thread.
         Application.DoEvents()
     End Sub
@@ -52,18 +52,18 @@ Public Class MainForm
         ' double-click stays in step with the list shown.
         CurrentBufferFile = bufferFile
         If bufferFile IsNot Nothing Then
-            Tsslbl1.Text = "File: " & Path.GetFileName(filePath)
+            StatusLabel.Text = "File: " & Path.GetFileName(filePath)
             ' X8 pads to eight hex digits, e.g. 0xAB shows as 0x000000AB.
-            Tsslbl2.Text = "Magic: 0x" & bufferFile.Magic.ToString("X8")
-            Tsslbl3.Text = "Records: " & bufferFile.RecordCount
-            Tsslbl4.Text = "Locked: " & bufferFile.IsLocked
-            Tsslbl5.Text = "Total Stats Units: " & bufferFile.StatsUnitsCount
+            MagicLabel.Text = "Magic: 0x" & bufferFile.Magic.ToString("X8")
+            RecordCountLabel.Text = "Records: " & bufferFile.RecordCount
+            LockedLabel.Text = "Locked: " & bufferFile.IsLocked
+            StatsUnitsLabel.Text = "Total Stats Units: " & bufferFile.StatsUnitsCount
         Else
-            Tsslbl1.Text = "File: " & Path.GetFileName(filePath)
-            Tsslbl2.Text = ""
-            Tsslbl3.Text = ""
-            Tsslbl4.Text = ""
-            Tsslbl5.Text = ""
+            StatusLabel.Text = "File: " & Path.GetFileName(filePath)
+            MagicLabel.Text = ""
+            RecordCountLabel.Text = ""
+            LockedLabel.Text = ""
+            StatsUnitsLabel.Text = ""
         End If
     End Sub
 
