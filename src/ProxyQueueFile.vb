@@ -151,12 +151,12 @@ Public Class ProxyQueueFile
         stream.Write(MagicBytes, 0, 4)
         WriteBE32(stream, CUInt(ElementSize))
 
-        Dim ccount As Integer = ElementSize \ 4
+        Dim wordCount As Integer = ElementSize \ 4
         For Each r In Records
             ' The header and any earlier records are already written when this throws, so the
             ' stream then holds a partial file.
-            If r.Words Is Nothing OrElse r.Words.Length <> ccount Then
-                Throw New InvalidOperationException($"Record has {If(r.Words Is Nothing, 0, r.Words.Length)} words, expected {ccount}.")
+            If r.Words Is Nothing OrElse r.Words.Length <> wordCount Then
+                Throw New InvalidOperationException($"Record has {If(r.Words Is Nothing, 0, r.Words.Length)} words, expected {wordCount}.")
             End If
             ' A seed of 0 means none is set. A new seed is forced odd so it is never 0. Because
             ' loaded seeds are reused, an unchanged record with a valid checksum is written back
@@ -174,7 +174,7 @@ Public Class ProxyQueueFile
             r.ComputedChecksum = checksum
 
             Dim scrambler As UInt32 = r.ScrambleSeed
-            For i = 0 To ccount - 1
+            For i = 0 To wordCount - 1
                 ' These steps invert DescrambleInPlace in the reverse order: XOR, complement,
                 ' subtract NegQ.
                 Dim w As UInt32 = r.Words(i) Xor scrambler
@@ -306,10 +306,10 @@ Public Class ProxyQueueRecord
     ''' record, so a subclass such as DnetcBufferRecord parses the same way.
     ''' </summary>
     Friend Shared Function Parse(slot() As Byte, elementSize As Integer, Optional r As ProxyQueueRecord = Nothing) As ProxyQueueRecord
-        Dim ccount As Integer = elementSize \ 4
+        Dim wordCount As Integer = elementSize \ 4
         If r Is Nothing Then r = New ProxyQueueRecord()
-        Dim words(ccount - 1) As UInt32
-        For j = 0 To ccount - 1
+        Dim words(wordCount - 1) As UInt32
+        For j = 0 To wordCount - 1
             words(j) = ProxyQueueFile.ReadBE32(slot, j * 4)
         Next
         r.StoredChecksum = ProxyQueueFile.ReadBE32(slot, elementSize)
