@@ -417,7 +417,7 @@ Public Class ProxyQueueRecord
     Public ReadOnly Property StatsUnits As Double
         Get
             ' There are 16 Size28 units in one stats unit, so 4096 gives 256.0.
-            Return CDbl(Size28) / 16.0
+            Return Size28 / 16.0
         End Get
     End Property
 
@@ -482,7 +482,7 @@ Public Class ProxyQueueRecord
             If trimmedEmail.Length > 64 Then trimmedEmail = trimmedEmail.Substring(0, 64)
             ' Field order is IP, email, 16-digit key (without KeyMid), size, then the info fields
             ' at +0x94, +0x9A, +0x90 and +0x98.
-            Return $"{ClientIp},{trimmedEmail},{KeyHi.ToString("X8") & KeyLo.ToString("X8")},{Size28.ToString()},{ClientInfo94.ToString()},{ClientInfo9A.ToString()},{ClientVersion.ToString()},{ClientInfo98.ToString()}"
+            Return $"{ClientIp},{trimmedEmail},{KeyHi:X8}{KeyLo:X8},{Size28},{ClientInfo94},{ClientInfo9A},{ClientVersion},{ClientInfo98}"
         End Get
     End Property
 
